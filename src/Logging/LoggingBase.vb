@@ -1,0 +1,12 @@
+Namespace Logging
+
+    ''' <summary>
+    ''' Base class for objects whose calls are traced
+    ''' </summary>
+    ''' <remarks></remarks>
+    <Tracing()> _
+    Public MustInherit Class LoggingBase
+
+    End Class
+
+End Namespace
