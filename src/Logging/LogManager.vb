@@ -53,6 +53,18 @@ Namespace Logging
 
 #Region " Public Methods "
 
+            ''' <summary>
+            ''' Adds the time of one call to the total and counts the call
+            ''' </summary>
+            ''' <param name="Time">The time the call took</param>
+            ''' <remarks></remarks>
+            Public Sub AddTime(ByVal Time As TimeSpan)
+
+                LTotal += Time
+                LCount += 1
+
+            End Sub
+
             Public Overrides Function ToString() As String
 
                 ' Total time, then call count; 1.5 seconds over 3 calls gives
