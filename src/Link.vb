@@ -211,15 +211,15 @@ Public Class Link
 #Region " Detached Links "
 
     ''' <summary>
-    ''' This creates a link that does not share a result object, preventing failures
-    ''' from propagating to the result of the tests sharing this instance
+    ''' This creates a link that fills the given result instead of this one's, preventing
+    ''' failures from propagating to the result of the tests sharing this instance
     ''' </summary>
     ''' <remarks></remarks>
-    Public Function CreateDetachedLink() As Link
+    Public Function CreateDetachedLink(ByVal Result As TestResult) As Link
 
         ' FirstTest is Nothing here, so this link is only for ExecuteSubTest; Test would
         ' dereference FirstTest.
-        Return New Link(Nothing, New TestResult, Overriders)
+        Return New Link(Nothing, Result, Overriders)
 
     End Function
 

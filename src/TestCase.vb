@@ -63,9 +63,10 @@ Public MustInherit Class TestBase
     End Sub
 
     ''' <summary>
-    ''' Expects SubTest to throw. It runs on a detached link, so its own assertions leave this
-    ''' result untouched, and any exception is swallowed. A failed assertion is recorded here
-    ''' only when nothing is thrown; a sub test that does fail adds no pass.
+    ''' Expects SubTest to fail, by a failed assertion or by throwing. It runs on a detached link
+    ''' that fills Result, so its assertions leave this test's result untouched, and any
+    ''' exception is swallowed. A failed assertion is recorded here only when the sub test
+    ''' passed; a sub test that does fail adds no pass.
     ''' </summary>
     Protected Sub FailSubTest(ByVal SubTest As TestBase)
 
@@ -75,7 +76,7 @@ Public MustInherit Class TestBase
 
         ' The detached link keeps the same overrides, so GetOverride still works inside the
         ' sub test.
-        Detached = Me.Link.CreateDetachedLink()
+        Detached = Me.Link.CreateDetachedLink(Result)
         Ex = Nothing
 
         Try
