@@ -17,6 +17,15 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub NUnitExportMarksPassingSuitesAndWritesA24HourTime()
+        Dim Passed As Data.TestRun = Run.Samples("Run.Passing")
+        Passed.Started = New Date(2026, 12, 15, 17, 5, 0)
+        Dim Xml As XDocument = XDocument.Load(New Data.NUnit().Export(Passed))
+        Assert.Equal("17:05:00", Xml.Root.@time)
+        Assert.All(Xml...<test-suite>, Sub(Suite) Assert.Equal("true", Suite.@success))
+    End Sub
+
+    <Fact>
     Public Sub ReportKeepsTheHistoryOfRuns()
         Dim Runner As New Executer(GetType(Run).Assembly)
         Runner.TestFinder = New TypeFinder(Of TestCase)(Runner.Assembly, GetType(Samples.Run.Passing).FullName)

@@ -20,7 +20,7 @@ Namespace Data
                 Result.name = Run(0).Test.Assembly.GetName.Name
             End If
             Result.date = Run.Started.ToString("yyyy-MM-dd")
-            Result.time = Run.Started.ToString("hh:mm:ss")
+            Result.time = Run.Started.ToString("HH:mm:ss")
             Result.TestSuite = New testsuiteType
             Result.TestSuite.name = Result.name
             Result.TestSuite.success = (Run.Fails = 0)
@@ -93,6 +93,7 @@ Namespace Data
                 If SuitTarget Is Nothing Then
                     SuitTarget = New testsuiteType
                     SuitTarget.name = Name
+                    SuitTarget.success = True
                     Suites.Add(SuitTarget)
                 End If
                 ToRet.Add(SuitTarget)
