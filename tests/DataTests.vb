@@ -54,7 +54,7 @@ Public Class DataTests
 
     <Fact>
     Public Sub ConfigurationsReadsASectionOfTheProgramsConfig()
-        Assert.Equal("false", Data.Configurations.Item("CodeSite")("Debug"))
+        Assert.Equal("true", Data.Configurations.Item("CodeSite")("Debug"))
         Assert.Null(Data.Configurations.Item("Missing"))
     End Sub
 

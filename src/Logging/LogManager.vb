@@ -156,6 +156,8 @@ Namespace Logging
 
         Public Shared Sub LoadConfiguration()
 
+            LogMethods = ConfigBool("LogMethods")
+
         End Sub
 
         ''' <summary>
@@ -171,7 +173,14 @@ Namespace Logging
             msg = msg.Replace("<", "&lt;")
             msg = msg.Replace("&", "&amp;")
 
+            Trace.WriteLine(msg)
+
             Try
+
+                ' Each property without parameters by name; a getter that throws ends the list.
+                For Each Prop As PropertyInfo In obj.GetType.GetProperties
+                    If Prop.GetIndexParameters.Length = 0 Then Trace.WriteLine(Prop.GetValue(obj, Nothing), Prop.Name)
+                Next
 
             Catch ex As Reflection.TargetInvocationException
 
@@ -192,6 +201,11 @@ Namespace Logging
             Msg = Msg.Replace("<", "&lt;")
             Msg = Msg.Replace("&", "&amp;")
 
+            Trace.WriteLine(Msg)
+            For Each Item As Object In Collection
+                Trace.WriteLine(Item)
+            Next
+
         End Sub
 
         ''' <summary>
@@ -205,6 +219,8 @@ Namespace Logging
             msg = msg.Replace(">", "&gt;")
             msg = msg.Replace("<", "&lt;")
             msg = msg.Replace("&", "&amp;")
+
+            Trace.WriteLine(msg)
 
         End Sub
 
@@ -220,9 +236,16 @@ Namespace Logging
             msg = msg.Replace("<", "&lt;")
             msg = msg.Replace("&", "&amp;")
 
+            ' The color's name serves as the category, e.g. "Red: Failed: ...".
+            Trace.WriteLine(msg, background.Name)
+
         End Sub
 
         Public Shared Sub SendProfile()
+
+            For Each Entry As DictionaryEntry In TimeProfile
+                Trace.WriteLine(Entry.Value, CStr(Entry.Key))
+            Next
 
         End Sub
 
@@ -262,6 +285,7 @@ Namespace Logging
 
             ' Only a start time is pushed and Name is not stored, so exits are matched to entries
             ' purely by order.
+            Trace.WriteLine(Name, "Enter")
             StartTime()
 
         End Sub
@@ -289,6 +313,7 @@ Namespace Logging
 
             'Calculate the difference
             EndTime(Name)
+            Trace.WriteLine(Name, "Exit")
 
         End Sub
 
@@ -301,6 +326,11 @@ Namespace Logging
         ''' <remarks></remarks>
         Public Shared Sub EnterMethod(ByVal obj As Object, ByVal methodName As String)
 
+            ' Every obj overload is keyed by the object's type full name, so each pairs with the
+            ' others and with EnterMethod(obj.GetType.FullName).
+            EnterMethod(obj.GetType.FullName)
+            SendMsg(methodName)
+
         End Sub
 
         ''' <summary>
@@ -310,6 +340,9 @@ Namespace Logging
         ''' <param name="methodName"></param>
         ''' <remarks></remarks>
         Public Shared Sub ExitMethod(ByVal obj As Object, ByVal methodName As String)
+
+            ExitMethod(obj.GetType.FullName)
+            SendMsg(methodName)
 
         End Sub
 
@@ -321,6 +354,8 @@ Namespace Logging
         ''' <remarks></remarks>
         Public Shared Sub ExitMethod(ByVal obj As Object, ByVal methodName As String, ByVal status As Drawing.Color)
 
+            ExitMethod(obj.GetType.FullName)
+            SendMsg(methodName, status)
 
         End Sub
 
@@ -348,6 +383,8 @@ Namespace Logging
 
             End If
 
+            Trace.WriteLine(e.Message & Environment.NewLine & e.StackTrace, e.GetType.FullName)
+
         End Sub
 
         Public Shared Sub SendError(ByVal Message As String)
@@ -356,6 +393,8 @@ Namespace Logging
             Message = Message.Replace(">", "&gt;")
             Message = Message.Replace("<", "&lt;")
             Message = Message.Replace("&", "&amp;")
+
+            Trace.TraceError(Message)
 
         End Sub
 

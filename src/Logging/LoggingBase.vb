@@ -6,6 +6,7 @@ Namespace Logging
     ''' <remarks></remarks>
     <Tracing()> _
     Public MustInherit Class LoggingBase
+        Inherits ContextBoundObject
 
     End Class
 
