@@ -44,11 +44,11 @@ Public Class LoggingTests
     <Fact>
     Public Sub SendingMembersWriteToTheLog()
         Using Log As New LogCapture
-            LogManager.SendMsg("plain")
+            LogManager.SendMsg("a < b & c")
             LogManager.SendCollection("Items", {"one", "two"})
             LogManager.SendError("broken")
             Dim Lines As String() = Log.Text.ToString.Split({Environment.NewLine}, StringSplitOptions.None)
-            Assert.Equal({"plain", "Items", "one", "two"}, Lines.Take(4))
+            Assert.Equal({"a &lt; b &amp; c", "Items", "one", "two"}, Lines.Take(4))
             Assert.EndsWith("Error: 0 : broken", Lines(4))
         End Using
     End Sub

@@ -169,9 +169,9 @@ Namespace Logging
         Public Shared Sub Send(ByVal msg As String, ByVal obj As Object)
 
             ' Prepare data for CodeSite
+            msg = msg.Replace("&", "&amp;")
             msg = msg.Replace(">", "&gt;")
             msg = msg.Replace("<", "&lt;")
-            msg = msg.Replace("&", "&amp;")
 
             Trace.WriteLine(msg)
 
@@ -197,9 +197,9 @@ Namespace Logging
         Public Shared Sub SendCollection(ByVal Msg As String, ByVal Collection As IEnumerable)
 
             ' Prepare data for CodeSite
+            Msg = Msg.Replace("&", "&amp;")
             Msg = Msg.Replace(">", "&gt;")
             Msg = Msg.Replace("<", "&lt;")
-            Msg = Msg.Replace("&", "&amp;")
 
             Trace.WriteLine(Msg)
             For Each Item As Object In Collection
@@ -216,9 +216,9 @@ Namespace Logging
         Public Shared Sub SendMsg(ByVal msg As String)
 
             ' Prepare data for CodeSite
+            msg = msg.Replace("&", "&amp;")
             msg = msg.Replace(">", "&gt;")
             msg = msg.Replace("<", "&lt;")
-            msg = msg.Replace("&", "&amp;")
 
             Trace.WriteLine(msg)
 
@@ -232,9 +232,9 @@ Namespace Logging
         Public Shared Sub SendMsg(ByVal msg As String, ByVal background As Drawing.Color)
 
             ' Prepare data for CodeSite
+            msg = msg.Replace("&", "&amp;")
             msg = msg.Replace(">", "&gt;")
             msg = msg.Replace("<", "&lt;")
-            msg = msg.Replace("&", "&amp;")
 
             ' The color's name serves as the category, e.g. "Red: Failed: ...".
             Trace.WriteLine(msg, background.Name)
@@ -374,9 +374,9 @@ Namespace Logging
                     If e.Data.Item(i) IsNot Nothing Then
                         ' This writes back into the exception's own Data, so whoever holds this
                         ' exception sees the escaped values.
+                        e.Data.Item(i) = e.Data.Item(i).ToString().Replace("&", "&amp;")
                         e.Data.Item(i) = e.Data.Item(i).ToString().Replace(">", "&gt;")
                         e.Data.Item(i) = e.Data.Item(i).ToString().Replace("<", "&lt;")
-                        e.Data.Item(i) = e.Data.Item(i).ToString().Replace("&", "&amp;")
                     End If
 
                 Next
@@ -390,9 +390,9 @@ Namespace Logging
         Public Shared Sub SendError(ByVal Message As String)
 
             'This reduces the potential for conflicting HTML tags.
+            Message = Message.Replace("&", "&amp;")
             Message = Message.Replace(">", "&gt;")
             Message = Message.Replace("<", "&lt;")
-            Message = Message.Replace("&", "&amp;")
 
             Trace.TraceError(Message)
 
