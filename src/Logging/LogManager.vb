@@ -283,8 +283,8 @@ Namespace Logging
 
             If Not LogMethods Then Exit Sub
 
-            ' Only a start time is pushed and Name is not stored, so exits are matched to entries
-            ' purely by order.
+            ' Name is logged, but only a start time is pushed and Name is not stored, so exits are
+            ' matched to entries purely by order.
             Trace.WriteLine(Name, "Enter")
             StartTime()
 
