@@ -10,7 +10,6 @@ Public Class ExecuterTests
         Dim Result As Data.TestRun = Run.Samples("Assertions")
         Assert.Empty(Result(GetType(Assertions.AllPass)).Fails.Select(Function(F) F.Message))
         Assert.Equal(12, Result(GetType(Assertions.AllPass)).Passes)
-        Assert.Empty(Result(GetType(Assertions.AllPass)).Fails)
         Dim Failed As Data.TestResult = Result(GetType(Assertions.AllFail))
         Assert.Equal(0, Failed.Passes)
         Assert.Equal({"Assertion Failed", "Flag Expected: False = True", "Count Expected: 3 = 4", " Expected: a <> a",
