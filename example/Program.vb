@@ -28,12 +28,10 @@ Namespace Arithmetic
 
 End Namespace
 
-''' <summary>Started first; the tests read the time it was started at.</summary>
+''' <summary>Started first; AdditionTest reaches it with GetOverride.</summary>
 Public Class Clock
     Inherits Override
-    Public Started As Date
     Protected Overrides Sub StartOverrideInternal()
-        Started = Date.Now
         Console.WriteLine("  start Clock")
     End Sub
     Protected Overrides Sub StopOverrideInternal()

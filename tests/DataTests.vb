@@ -27,8 +27,7 @@ Public Class DataTests
 
     <Fact>
     Public Sub ReportKeepsTheHistoryOfRuns()
-        Dim Runner As New Executer(GetType(Run).Assembly)
-        Runner.TestFinder = New TypeFinder(Of TestCase)(Runner.Assembly, GetType(Samples.Run.Passing).FullName)
+        Dim Runner As Executer = Run.Runner("Run.Passing")
         Runner.Test()
         Runner.Test()
         Dim Report As Data.TestRunCollection = Runner.Report

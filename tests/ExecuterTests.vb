@@ -21,8 +21,7 @@ Public Class ExecuterTests
 
     <Fact>
     Public Sub ExecuterRunsEachFoundTestIntoOneRun()
-        Dim Runner As New Executer(GetType(Run).Assembly)
-        Runner.TestFinder = New TypeFinder(Of TestCase)(Runner.Assembly, GetType(Samples.Run.Passing).Namespace)
+        Dim Runner As Executer = Run.Runner("Run")
         Dim Progress As New List(Of Double)
         AddHandler Runner.StateChanged, Sub()
                                             Progress.Add(Runner.PercentCompleate)
