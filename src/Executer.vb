@@ -140,7 +140,6 @@ Public Class Executer
     ''' </summary>
     Public Overrides Sub Test()
         If Executing Then Return
-        Executing = True
         Dim OM As New TypeFinder(Of Override)(Assembly)
         Dim Ov As Collections.Generic.List(Of Override) = OM.CreateTypes
         ' One State object is shared by every override call in this run.
@@ -152,6 +151,8 @@ Public Class Executer
         Report.Add(Run)
         Dim TimeClock As New Stopwatch
         TimeClock.Start()
+        ' Set only here, so the Finally below always resets it.
+        Executing = True
         Try
             Dim Tests As List(Of TestCase) = TestFinder.CreateTypes
             For Each o As Override In Ov

@@ -217,9 +217,9 @@ Public MustInherit Class TestBase
     End Sub
 
     Protected Sub AssertIsEqual(ByVal Left As IComparable, ByVal Right As IComparable, ByVal Message As String)
-        ' Two Nothing values count as equal.
-        If Left Is Nothing And Right Is Nothing Then
-            AssertExpected(True, Message, Left, "=", Right)
+        ' Two Nothing values count as equal; Nothing and a value do not.
+        If Left Is Nothing Or Right Is Nothing Then
+            AssertExpected(Left Is Nothing And Right Is Nothing, Message, Left, "=", Right)
         Else
             AssertExpected(Left.CompareTo(ConvertExpected(Left, Right)) = 0, Message, Left, "=", Right)
         End If
@@ -231,9 +231,9 @@ Public MustInherit Class TestBase
 
     Protected Sub AssertNotEqual(ByVal Left As IComparable, ByVal Right As IComparable, ByVal Message As String)
         ' If exactly one side is Nothing, the values count as unequal and the assertion
-        ' passes.
-        If Left Is Nothing Xor Right Is Nothing Then
-            AssertExpected(True, Message, Left, "=", Right)
+        ' passes; two Nothing values count as equal.
+        If Left Is Nothing Or Right Is Nothing Then
+            AssertExpected(Left Is Nothing Xor Right Is Nothing, Message, Left, "<>", Right)
         Else
             AssertExpected(Not Left.CompareTo(ConvertExpected(Left, Right)) = 0, Message, Left, "<>", Right)
         End If

@@ -14,6 +14,11 @@ Public Class DataTests
         Assert.Equal({"TestFramework.Tests", "TestFramework", "Tests", "Samples", "Run"},
                      Failing.Ancestors("test-suite").Reverse.Select(Function(S) S.@name))
         Assert.Equal("3", Failing.Parent.Parent.@asserts)
+        ' A type outside any namespace goes into the top suite.
+        Dim Loose As New Data.TestRun
+        Loose.Add(New Data.TestResult With {.Test = GetType(Global.Unnamespaced)})
+        Xml = XDocument.Load(New Data.NUnit().Export(Loose))
+        Assert.Equal("Unnamespaced", Xml.Root.<test-suite>.<results>.<test-case>.@name)
     End Sub
 
     <Fact>

@@ -13,7 +13,7 @@ Public Class ExecuterTests
         Dim Failed As Data.TestResult = Result(GetType(Assertions.AllFail))
         Assert.Equal(0, Failed.Passes)
         Assert.Equal({"Assertion Failed", "Flag Expected: False = True", "Count Expected: 3 = 4", " Expected: a <> a",
-                      " Expected: 1 Is Nothing", " Expected: 10 > 9.5", "Order Expected: 2 < 1"},
+                      " Expected: 1 = ", " Expected:  <> ", " Expected: 1 Is Nothing", " Expected: 10 > 9.5", "Order Expected: 2 < 1"},
                      Failed.Fails.Select(Function(F) F.Message))
         Assert.EndsWith("Samples.vb", Failed.Fails(0).File)
         Assert.Contains("AllFail.Test", Failed.Fails(0).Stack)
@@ -93,8 +93,11 @@ Public Class ExecuterTests
             Concrete.DefineDefaultConstructor(MethodAttributes.Public)
             Concrete.CreateType()
         Next
-        Dim Refused As Exception = Assert.Throws(Of InvalidOperationException)(Sub() Call New Executer(Builder).Test())
+        Dim Circular As New Executer(Builder)
+        Dim Refused As Exception = Assert.Throws(Of InvalidOperationException)(Sub() Circular.Test())
         Assert.IsType(Of ArgumentException)(Refused.InnerException)
+        ' A refused run leaves the Executer free to run again.
+        Assert.False(Circular.Executing)
     End Sub
 
 End Class

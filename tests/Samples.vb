@@ -27,6 +27,8 @@ Namespace Samples.Assertions
             AssertIsTrue(False, "Flag")
             AssertIsEqual(3, 4, "Count")
             AssertNotEqual("a", "a")
+            AssertIsEqual(1, Nothing)
+            AssertNotEqual(Nothing, Nothing)
             AssertIsNothing(1)
             AssertGreater(10, 9.5)
             AssertLess(2, 1, "Order")
@@ -160,6 +162,14 @@ Namespace Samples
     <OverrideDependency(GetType(CircularA))>
     Public MustInherit Class CircularB
         Inherits RecordingOverride
+    End Class
+
+End Namespace
+
+Namespace Global
+
+    ' A type outside any namespace, for the export.
+    Public Class Unnamespaced
     End Class
 
 End Namespace

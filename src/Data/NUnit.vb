@@ -43,9 +43,14 @@ Namespace Data
                     TestCase.Item = NFail
                 Next
                 ' The suites are the namespace chain of the test type below the top suite,
-                ' outermost first. The test case goes into the innermost one.
+                ' outermost first. The test case goes into the innermost one, or into the top suite
+                ' when the type has no namespace.
                 Dim suites As List(Of testsuiteType) = GetSuites(Test.Test, Result.TestSuite.results.Items)
-                suites(suites.Count - 1).results.Items.Add(TestCase)
+                If suites.Count = 0 Then
+                    Result.TestSuite.results.Items.Add(TestCase)
+                Else
+                    suites(suites.Count - 1).results.Items.Add(TestCase)
+                End If
                 ' Each enclosing suite adds the asserts and time of every test beneath it. The top
                 ' suite is not in this list; its totals come from the whole run above.
                 For Each S As testsuiteType In suites

@@ -45,8 +45,8 @@ Namespace Logging
         ''' <summary>
         ''' Indicates that the code is current logging
         ''' </summary>
-        ''' <remarks></remarks>
-        Private Shared Logging As Boolean
+        ''' <remarks>One flag per thread, so a call on another thread is still traced</remarks>
+        <ThreadStatic()> Private Shared Logging As Boolean
 
         ''' <summary>
         ''' Indicates if the actual parameters should be logged
@@ -99,9 +99,9 @@ Namespace Logging
         ''' <remarks>We ignore any calls that we are inside of</remarks>
         Public Function SyncProcessMessage(ByVal msg As IMessage) As IMessage Implements IMessageSink.SyncProcessMessage
 
-            ' Logging is shared by every sink. While arguments or a return value are being
-            ' formatted, any calls they make into traced objects pass straight through untraced
-            ' instead of recursing into the log.
+            ' Logging is shared by every sink on this thread. While arguments or a return value
+            ' are being formatted, any calls they make into traced objects pass straight through
+            ' untraced instead of recursing into the log.
             If Not Logging Then PreProcess(msg)
 
             ' The call is always forwarded. An exception thrown by the target comes back inside
@@ -147,8 +147,8 @@ Namespace Logging
 
             'Get the real object
             Dim Type As Type = Type.GetType(MsgMethod.TypeName)
-            ' Kept in a field so PostProcess can close the same entry; it holds only the latest
-            ' call on this object.
+            ' PostProcess builds the same name from its own message, as a nested call overwrites
+            ' this field.
             m_typeAndName = Type.Name & "." & MsgMethod.MethodName
 
             LogManager.EnterMethod(m_typeAndName)
@@ -203,6 +203,7 @@ Namespace Logging
             If TypeOf MsgReturn Is IMethodReturnMessage = False Then Return
 
             Dim RetMsg As IMethodReturnMessage = CType(MsgReturn, IMethodReturnMessage)
+            Dim MsgMethod As IMethodMessage = CType(Msg, IMethodMessage)
 
             'Log if there was an exception
             If RetMsg.Exception IsNot Nothing Then LogManager.SendException(RetMsg.Exception)
@@ -236,7 +237,7 @@ Namespace Logging
 
             ' This sits outside the LogReturn branch, so every entered call is exited whether or
             ' not return values are logged.
-            LogManager.ExitMethod(m_typeAndName)
+            LogManager.ExitMethod(Type.GetType(MsgMethod.TypeName).Name & "." & MsgMethod.MethodName)
 
         End Sub
 
