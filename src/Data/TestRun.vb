@@ -21,8 +21,8 @@ Namespace Data
         ''' </summary>
         Default Overloads ReadOnly Property Item(ByVal Key As Type) As TestResult
             Get
-                For Each Run As TestResult In Me
-                    If Run.Test Is Key Then Return Run
+                For Each Result As TestResult In Me
+                    If Result.Test Is Key Then Return Result
                 Next
                 Return Nothing
             End Get
@@ -34,32 +34,32 @@ Namespace Data
         ''' </summary>
         ReadOnly Property Passes() As Integer
             Get
-                For Each Run As TestResult In Me
-                    If Run.Passed Then Passes += 1
+                For Each Result As TestResult In Me
+                    If Result.Passed Then Passes += 1
                 Next
             End Get
         End Property
 
         ReadOnly Property Fails() As Integer
             Get
-                For Each Run As TestResult In Me
-                    If Not Run.Passed Then Fails += 1
+                For Each Result As TestResult In Me
+                    If Not Result.Passed Then Fails += 1
                 Next
             End Get
         End Property
 
         ReadOnly Property PassedAssertions() As Integer
             Get
-                For Each Run As TestResult In Me
-                    PassedAssertions += Run.Passes
+                For Each Result As TestResult In Me
+                    PassedAssertions += Result.Passes
                 Next
             End Get
         End Property
 
         ReadOnly Property FailedAssertions() As Integer
             Get
-                For Each Run As TestResult In Me
-                    FailedAssertions += Run.Fails.Count
+                For Each Result As TestResult In Me
+                    FailedAssertions += Result.Fails.Count
                 Next
             End Get
         End Property

@@ -55,8 +55,7 @@ Namespace Data
             Dim Hi As TimeSpan
             Dim Lo As TimeSpan = TimeSpan.MaxValue
             For Each Run As TestRun In Me
-                Dim Result As TestResult = Nothing
-                Result = Run(Test)
+                Dim Result As TestResult = Run(Test)
                 If Result IsNot Nothing Then
                     Samples += 1
                     TotalTime += Result.Time
