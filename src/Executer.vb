@@ -140,11 +140,11 @@ Public Class Executer
     ''' </summary>
     Public Overrides Sub Test()
         If Executing Then Return
-        Dim OM As New TypeFinder(Of Override)(Assembly)
-        Dim Ov As Collections.Generic.List(Of Override) = OM.CreateTypes
+        Dim OverrideFinder As New TypeFinder(Of Override)(Assembly)
+        Dim Overriders As Collections.Generic.List(Of Override) = OverrideFinder.CreateTypes
         ' One State object is shared by every override call in this run.
         Dim State As New Object
-        Ov.Sort(New OverrideComparer)
+        Overriders.Sort(New OverrideComparer)
         Dim Run As New Data.TestRun
         ' The run is added to Report before any test executes, so an aborted run is still
         ' listed.
@@ -155,25 +155,25 @@ Public Class Executer
         Executing = True
         Try
             Dim Tests As List(Of TestCase) = TestFinder.CreateTypes
-            For Each o As Override In Ov
+            For Each o As Override In Overriders
                 o.StartOverride(State)
             Next
             For Each T As TestCase In Tests
                 Dim Result As New Data.TestResult
                 Result.Test = T.GetType
-                Dim L As New Link(T, Result, Ov)
+                Dim L As New Link(T, Result, Overriders)
                 L.StepIn = StepIn
                 ' There is no Catch here; an exception from a test ends the whole loop, and
                 ' that result is not added.
                 Try
-                    For Each o As Override In Ov
+                    For Each o As Override In Overriders
                         o.EnterTransaction(State, L)
                     Next
                     L.Test()
                 Finally
                     ' Only overrides still in a transaction are rolled back, even when the
                     ' test throws.
-                    For Each o As Override In Ov
+                    For Each o As Override In Overriders
                         If o.InTransaction Then o.RollbackTransaction(State)
                     Next
                 End Try
@@ -186,7 +186,7 @@ Public Class Executer
             LogManager.SendException(ex)
         Finally
             ' Each StopOverride runs in its own Try so one failure does not skip the others.
-            For Each o As Override In Ov
+            For Each o As Override In Overriders
                 Try
                     If o.Overriding Then
                         o.StopOverride(State)
