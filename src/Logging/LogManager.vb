@@ -69,7 +69,7 @@ Namespace Logging
 
                 ' Total time, then call count; 1.5 seconds over 3 calls gives
                 ' "00:00:01.5000000/3".
-                Return (LTotal).ToString & "/" & LCount
+                Return LTotal.ToString & "/" & LCount
 
             End Function
 
